@@ -320,8 +320,8 @@ Partial Public Module ModMain
 
     Public Function GetClipboard() As String
         Dim Text As String = ""
-        If System.Windows.Clipboard.ContainsText Then
-            Text = System.Windows.Clipboard.GetText
+        If My.Computer.Clipboard.ContainsText Then
+            Text = My.Computer.Clipboard.GetText
         End If
         Return Text
     End Function

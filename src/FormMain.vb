@@ -1,0 +1,3 @@
+Public Class FormMain
+    Inherits Form
+End Class
