@@ -101,7 +101,7 @@ Partial Public Module ModMain
     Public Sub UpdateInfoRemove()
         Log("[Homepage] 删除更新提示")
         Dim _Custom As String() = File.ReadAllLines(Path & "PCL\Custom.xaml")
-        For i = 0 To _Custom.Length - 2
+        For i = _Custom.Length - 1 To 0 Step -1
             If _Custom(i).Contains("<!--Update-->") Then
                 _Custom = _Custom.Where(Function(s) s <> _Custom(i)).ToArray()
             End If
@@ -329,6 +329,7 @@ Partial Public Module ModMain
     Public Function WaitForClip() As String
         Dim Text As String = GetClipboard()
         Do
+            If LauncherEnded Then Return ""
             If GetClipboard() <> Text Then
                 Return GetClipboard()
             End If
