@@ -96,6 +96,8 @@ Public Module ModUpdate
                     File = File.Replace("/", "\")
                     '删除旧的缓存文件
                     DeleteFile(PathTemp & "Cache\" & File)
+                    '创建缓存文件夹
+                    CreateDirectory(GetPathFromFullPath(PathTemp & "Cache\" & File))
                     ThreadPool.QueueUserWorkItem(
                     Sub()
                         Try
@@ -173,17 +175,19 @@ Public Module ModUpdate
                 If IO.File.Exists(Path & FileMoved) Then IO.File.Delete(Path & FileMoved)
             Next
 
-            '生成 BAT 文件以拷贝更新
-            IO.File.WriteAllText(Path & "Apply.bat", "@echo off" & vbCrLf &
-                 "timeout /t 1" & vbCrLf &
-                 $"del ""{PathWithName}"" /f /q" & vbCrLf &
-                 $"ren ""{Path}New.exe"" ""{GetFileNameFromPath(PathWithName)}""" & vbCrLf &
-                 "exit")
-            Log("[Update] 需要使用 bat 程序应用更改，即将提前结束更新")
+            If NeedRestart Then
+                '生成 BAT 文件以拷贝更新
+                IO.File.WriteAllText(Path & "Apply.bat", "@echo off" & vbCrLf &
+                     "timeout /t 1" & vbCrLf &
+                     $"del ""{PathWithName}"" /f /q" & vbCrLf &
+                     $"ren ""{Path}New.exe"" ""{GetFileNameFromPath(PathWithName)}""" & vbCrLf &
+                     "exit")
+                Log("[Update] 需要使用 bat 程序应用更改，即将提前结束更新")
+            End If
             '删除更新锁，但不删除文件夹与缓存
             If IO.File.Exists(Path & "PCL\update.lock") Then IO.File.Delete(Path & "PCL\update.lock")
             '使用 BAT 程序覆盖文件
-            ShellBack(Path & "Apply.bat", "", True)
+            If NeedRestart Then ShellBack(Path & "Apply.bat", "", True)
             '退出
             EndProgram(ExitCode.Success)
         Catch ex As Exception
@@ -198,8 +202,8 @@ Public Module ModUpdate
     '判断相对路径拼接到文件夹后是否仍位于该文件夹内
     Private Function IsInsideFolder(BaseFolder As String, RelativePath As String) As Boolean
         Try
-            Dim BaseFull As String = IO.Path.GetFullPath(If(String.IsNullOrEmpty(BaseFolder), ".", BaseFolder)).TrimEnd("\"c, "/"c) & "\"
-            Dim TargetFull As String = IO.Path.GetFullPath(BaseFolder & RelativePath.Replace("/", "\"))
+            Dim BaseFull As String = IO.Path.GetFullPath(If(String.IsNullOrEmpty(BaseFolder), ".", BaseFolder).Replace("\", "/")).TrimEnd("\"c, "/"c) & IO.Path.DirectorySeparatorChar
+            Dim TargetFull As String = IO.Path.GetFullPath((BaseFolder & RelativePath).Replace("\", "/"))
             Return TargetFull.StartsWith(BaseFull, StringComparison.OrdinalIgnoreCase)
         Catch
             Return False
