@@ -4,7 +4,7 @@
 # and runs the tests under Mono.
 set -eu
 cd "$(dirname "$0")/.."
-if ! command -v mono xvfb-run xdotool xclip >/dev/null || [ ! -d /usr/share/doc/ca-certificates-mono ]; then
+if ! dpkg -s mono-complete ca-certificates-mono xvfb xdotool xclip >/dev/null 2>&1; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete ca-certificates-mono xvfb xdotool xclip >/dev/null
 fi
