@@ -8,8 +8,8 @@ Public Class ClientRun
     Public Shared ReadOnly Www As String = Environment.GetEnvironmentVariable("STUB_WWW")
     Public ReadOnly Folder As String = NewFolder() & "/app/"
     Public ReadOnly Temp As String = NewFolder() & "/"
-    Public Output As String = ""
     Private Proc As Process
+    Private Reader As Task(Of String)
 
     Public Sub New()
         Dim Build As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/"
@@ -39,8 +39,7 @@ Public Class ClientRun
         Dim Info As New ProcessStartInfo("mono", $"""{Folder}Plain Craft Launcher 2.exe""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Info.EnvironmentVariables("TMPDIR") = Temp
         Proc = Process.Start(Info)
-        Dim Reader = Proc.StandardOutput.ReadToEndAsync()
-        Reader.ContinueWith(Sub(t) Output = t.Result)
+        Reader = Proc.StandardOutput.ReadToEndAsync()
         Assert.True(WaitFor(Function() Windows("^PCL$").Length > 0), "PCL 窗口未出现")
         Thread.Sleep(2000)
     End Sub
@@ -48,8 +47,12 @@ Public Class ClientRun
     Public Function WaitExit() As Integer
         Assert.True(Proc.WaitForExit(60000), "客户端未退出")
         Proc.WaitForExit()
-        Thread.Sleep(200)
         Return Proc.ExitCode
+    End Function
+
+    '客户端的标准输出（通知），于其退出后
+    Public Function Output() As String
+        Return Reader.Result
     End Function
 
     Public Sub ClosePCL()

@@ -14,7 +14,7 @@ Public Class ClientTests
             Assert.DoesNotContain("<!--Update-->", File.ReadAllText(Client.Folder & "PCL/Custom.xaml"))
             Client.ClosePCL()
             Assert.Equal(0, Client.WaitExit())
-            Assert.Contains("找不到 PCL 文件", Client.Output)
+            Assert.Contains("找不到 PCL 文件", Client.Output())
             Assert.Contains("[Update] 最新版本：6，无更新", Client.Log())
             Assert.Contains("[Launcher] PCL 已退出", Client.Log())
         End Using
