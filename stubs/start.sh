@@ -8,12 +8,7 @@ dotnet build -nologo -v q stubs/PCL/PCL.vbproj
 cp stubs/PCL/bin/Debug/net48/PCL.exe stubs/www/PCL-Client/
 pids=""
 trap 'kill $pids 2>/dev/null' EXIT
-bash stubs/server.sh 2>/dev/null & pids="$pids $!"
-if [ -z "${DISPLAY:-}" ]; then
-  Xvfb :99 -screen 0 1024x768x24 >/dev/null 2>&1 & pids="$pids $!"
-  export DISPLAY=:99
-fi
-for i in $(seq 50); do (echo > /dev/tcp/127.0.0.1/443) 2>/dev/null && break; sleep 0.2; done
+. stubs/up.sh stubs/www
 cd src/bin/Debug/net48
 code=0
 MONO_IOMAP=all mono "Plain Craft Launcher 2.exe" || code=$?

@@ -14,11 +14,6 @@ www=$(mktemp -d)
 mkdir -p "$www/PCL-Client" && cp stubs/PCL/bin/Debug/net48/PCL.exe "$www/PCL-Client/"
 pids=""
 trap 'kill $pids 2>/dev/null; rm -rf "$www"' EXIT
-bash stubs/server.sh "$www" 2>/dev/null & pids="$pids $!"
-if [ -z "${DISPLAY:-}" ]; then
-  Xvfb :99 -screen 0 1024x768x24 >/dev/null 2>&1 & pids="$pids $!"
-  export DISPLAY=:99
-fi
-for i in $(seq 50); do (echo > /dev/tcp/127.0.0.1/443) 2>/dev/null && break; sleep 0.2; done
+. stubs/up.sh "$www"
 runner=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 STUB_WWW=$www MONO_IOMAP=all mono "$runner" tests/bin/Debug/net48/Tests.dll -parallel none
