@@ -75,7 +75,7 @@ Partial Public Module ModMain
 #Region "关闭进程"
     Public Sub KillProcess(ByVal ProcessName As String, Optional ByVal exePath As String = "")
         For Each proc As Process In Process.GetProcessesByName(ProcessName)
-            If proc.StartInfo.FileName.StartsWith(exePath) Then proc.Kill()
+            If proc.MainModule.FileName.StartsWith(exePath) Then proc.Kill()
         Next
     End Sub
 #End Region
@@ -442,7 +442,7 @@ Partial Public Module ModMain
         If path.EndsWith("\") Or path.EndsWith("/") Then Throw New FileFormatException("不包含文件名：" & path)
         If path.Contains("\") = False And path.Contains("/") = False Then Return path
         Dim str As String = Mid(path, path.LastIndexOfAny({"\"c, "/"c}) + 2)
-        If str.Contains("\\") And str.Contains("?") Then str = Left(str, path.LastIndexOf("?"))
+        If str.Contains("?") Then str = Left(str, str.LastIndexOf("?"))
         If str = "" Then Throw New FileFormatException("不包含文件名：" & path)
         Return str
     End Function
@@ -544,7 +544,9 @@ Partial Public Module ModMain
             Try
                 Dim wReq As WebRequest = WebRequest.Create(url)
                 wReq.Method = "HEAD"
-                Dim ContentLength = wReq.GetResponse().Headers.Get("Content-Length")
+                Dim Response As WebResponse = wReq.GetResponse()
+                Dim ContentLength = Response.Headers.Get("Content-Length")
+                Response.Close()
                 Dim FileSize As Long = -1 '当获取失败时返回 -1
                 If Long.TryParse(ContentLength, FileSize) = False Then
                     Throw New Exception(String.Format("获取网络文件大小失败（{0}）", url))
@@ -660,11 +662,11 @@ Partial Public Module ModMain
             Case LogLevel.Msgbox
                 MsgBox(d, , "错误：" & desc)
             Case LogLevel.Feedback
-                If MsgBox(d + vbCrLf + vbCrLf + "是否提交反馈？如果不反馈，这个问题可能永远无法解决！", vbYesNo Or vbCritical Or vbQuestion, "错误：" & desc) = vbYes Then
+                If MsgBox(d + vbCrLf + vbCrLf + "是否提交反馈？如果不反馈，这个问题可能永远无法解决！", vbYesNo Or vbCritical, "错误：" & desc) = vbYes Then
                     Feedback()
                 End If
             Case LogLevel.Crash
-                If MsgBox(d + vbCrLf + vbCrLf + "是否提交反馈？如果不反馈，这个问题可能永远无法解决！", vbYesNo Or vbCritical Or vbQuestion, "错误：" & desc) = vbYes Then
+                If MsgBox(d + vbCrLf + vbCrLf + "是否提交反馈？如果不反馈，这个问题可能永远无法解决！", vbYesNo Or vbCritical, "错误：" & desc) = vbYes Then
                     Feedback()
                 End If
                 EndProgram(ExitCode.Exception)

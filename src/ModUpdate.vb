@@ -81,7 +81,7 @@ Public Module ModUpdate
 
             Log("[Update] 开始更新步骤 4：下载")
             '结束 PCL2 进程
-            KillProcess("PCL.exe", LauncherPath)
+            KillProcess("PCL", LauncherPath)
             '创建更新锁
             CreateFile(Path & "PCL\update.lock")
             Log("[Update] 所有 PCL 进程已被强制结束")

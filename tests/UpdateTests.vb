@@ -36,4 +36,13 @@ Public Class UpdateTests
         Assert.Equal({"<TextBlock Text=""Home"" />", "<TextBlock Text=""End"" />"}, File.ReadAllLines(Path & "PCL/Custom.xaml"))
     End Sub
 
+    <Fact>
+    Public Sub KillProcessEndsTheProcessesUnderThePathGiven()
+        ClientRun.Run("cp", $"/bin/sleep ""{Path}sleep""")
+        Using Proc As Process = Process.Start(Path & "sleep", "60")
+            KillProcess("sleep", Path)
+            Assert.True(Proc.WaitForExit(5000))
+        End Using
+    End Sub
+
 End Class
