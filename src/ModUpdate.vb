@@ -87,6 +87,7 @@ Public Module ModUpdate
             Log("[Update] 所有 PCL 进程已被强制结束")
             '更新缓存文件
             Dim RNotFound As New ArrayList
+            Dim DownloadFailed As Boolean = False
             Dim ModifiedNumber As Integer = index.Count
             Dim WorkThreads As New Semaphore(5, 5)
             Dim Lock As Object = New Object
@@ -107,13 +108,17 @@ Public Module ModUpdate
                             Log($"[Update] 资源 {File} 下载状态：完成，剩余 {ModifiedNumber}")
                         Catch wex As WebException
                             If wex.ToString.Contains("(404)") Then
-                                RNotFound.Add(File)
+                                SyncLock Lock
+                                    RNotFound.Add(File)
+                                End SyncLock
                                 Log($"[Update] 资源 {File} 下载状态：被删除，剩余 {ModifiedNumber}")
                             Else
+                                DownloadFailed = True
                                 Log(wex, "下载文件时出错", LogLevel.Silent, True)
                                 Log($"[Update] 资源 {File} 下载状态：失败，剩余 {ModifiedNumber}")
                             End If
                         Catch ex As Exception
+                            DownloadFailed = True
                             Log(ex, "下载文件时出错", LogLevel.Feedback, True)
                             Log($"[Update] 资源 {File} 下载状态：失败，剩余 {ModifiedNumber}")
                         Finally
@@ -132,6 +137,7 @@ Public Module ModUpdate
             While ModifiedNumber > 0
                 Thread.Sleep(500)
             End While
+            If DownloadFailed Then Throw New Exception("部分资源下载失败")
 
             '开始更新文件
             Log("[Update] 开始更新步骤 5：应用更改")
@@ -167,6 +173,7 @@ Public Module ModUpdate
                     Log(ex, "应用更改失败", LogLevel.Silent, True)
                     Log("[Update] 应用更改失败，即将恢复并中止更新")
                     Recovery()
+                    EndProgram(ExitCode.Fail)
                 End Try
             Next
             '删除新版本中已被移除的文件
@@ -214,6 +221,8 @@ Public Module ModUpdate
     Public Sub Recovery()
         Try
             ShowNotice("Pixel World 客户端", "更新失败！正在撤销更改...")
+            '删除更新锁
+            If IO.File.Exists(Path & "PCL\update.lock") Then IO.File.Delete(Path & "PCL\update.lock")
             For Each i As String In BakFileIndex
                 '恢复原版本
                 If IO.File.Exists(PathTemp & "Backup\" & i) Then

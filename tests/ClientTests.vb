@@ -85,4 +85,37 @@ Public Class ClientTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UpdateIsAbortedAndRestoredWhenAFileFails()
+        WriteReg("SystemSkippedVersion", "0")
+        '下载失败：缓存中留有同名的文件夹
+        ClientRun.Serve(7, {"conf" & vbLf & "removed.txt"}, "PCL-Client/conf", "new")
+        Using Client As New ClientRun
+            File.WriteAllText(Client.Folder & "conf", "old")
+            File.WriteAllText(Client.Folder & "removed.txt", "kept")
+            Directory.CreateDirectory(Client.Temp & "Pixel/Client/Cache/conf")
+            Client.Start()
+            ClientRun.SetClip(Client.Codes()(1))
+            ClientRun.Answer("OK")
+            ClientRun.Answer("No")
+            Client.WaitExit()
+            Assert.Equal("old", File.ReadAllText(Client.Folder & "conf"))
+            Assert.True(File.Exists(Client.Folder & "removed.txt"))
+        End Using
+        '应用失败：文件夹所在处是文件
+        ClientRun.Serve(7, {"config/a.txt" & vbLf & "mods/a.txt" & vbLf & "removed.txt"}, "PCL-Client/config/a.txt", "new", "PCL-Client/mods/a.txt", "new")
+        Using Client As New ClientRun
+            File.WriteAllText(Client.Folder & "config", "old")
+            Directory.CreateDirectory(Client.Folder & "mods")
+            File.WriteAllText(Client.Folder & "mods/a.txt", "old")
+            File.WriteAllText(Client.Folder & "removed.txt", "kept")
+            Client.Start()
+            ClientRun.SetClip(Client.Codes()(1))
+            ClientRun.Answer("OK")
+            Assert.Equal(2, Client.WaitExit())
+            Assert.Equal("old", File.ReadAllText(Client.Folder & "mods/a.txt"))
+            Assert.True(File.Exists(Client.Folder & "removed.txt"))
+        End Using
+    End Sub
+
 End Class
