@@ -222,7 +222,7 @@ Public Module ModUpdate
         Try
             ShowNotice("Pixel World 客户端", "更新失败！正在撤销更改...")
             '删除更新锁
-            If IO.File.Exists(Path & "PCL\update.lock") Then IO.File.Delete(Path & "PCL\update.lock")
+            DeleteFile(Path & "PCL\update.lock")
             For Each i As String In BakFileIndex
                 '恢复原版本
                 If IO.File.Exists(PathTemp & "Backup\" & i) Then
