@@ -13,9 +13,9 @@ Public Module ModUpdate
             If LatestVerNum = 0 Then
                 LatestVerNum = GetLatest()
                 '对比版本号
-                Log($"[Update] 最新版本：{LatestVerNum}，{If(LatestVerNum <= 6, "无更新", "有更新")}")
+                Log($"[Update] 最新版本：{LatestVerNum}，{If(LatestVerNum <= VersionCode, "无更新", "有更新")}")
             End If
-            If LatestVerNum <= 6 Then Return True
+            If LatestVerNum <= VersionCode Then Return True
             Return False
         Catch
             '默认返回无更新
@@ -246,7 +246,7 @@ Public Module ModUpdate
         Dim Something As New ArrayList
         Dim Optimize As Integer = 0
         Dim Bug As Integer = 0
-        For i As Integer = OldVer To 6
+        For i As Integer = OldVer To VersionCode
             Select Case i
                 Case 4
                     Index += 1
