@@ -163,27 +163,27 @@ Partial Public Module ModMain
     Public Sub StartUpdateWatch()
         RunInStaThread(
             Sub()
-                Dim skipped As Boolean = False
+                Dim UpdateWhenClosed As Boolean = False
                 Dim ClipText As String = ""
                 Dim WatchText As String = ""
-                Dim int As Integer = 0
+                Dim Choice As Integer = 0
                 Do Until LauncherEnded
                     WatchText = GetClipboard()
                     ClipText = WaitForClip()
                     If ClipText = CStr(UpdateInt1) Then
-                        int = 1
+                        Choice = 1
                     ElseIf ClipText = CStr(UpdateInt2) Then
-                        int = 2
+                        Choice = 2
                     ElseIf ClipText = CStr(UpdateInt3) Then
-                        int = 3
+                        Choice = 3
                     Else
-                        int = 0
+                        Choice = 0
                     End If
-                    If int <> 0 Then
-                        Log(String.Format("[Homepage] 剪贴板返回：{0} ({1})", ClipText, int))
-                        Select Case int
+                    If Choice <> 0 Then
+                        Log(String.Format("[Homepage] 剪贴板返回：{0} ({1})", ClipText, Choice))
+                        Select Case Choice
                             Case 1
-                                skipped = True
+                                UpdateWhenClosed = True
                                 MsgBox("将在客户端关闭后更新。", MsgBoxStyle.OkOnly, "提示")
                             Case 2
                                 MsgBox("已开始更新！", MsgBoxStyle.OkOnly, "提示")
@@ -196,7 +196,7 @@ Partial Public Module ModMain
                     End If
                     Thread.Sleep(100)
                 Loop
-                If skipped Then
+                If UpdateWhenClosed Then
                     If CanUpdate Then
                         ModUpdate.Update()
                     Else
