@@ -165,10 +165,8 @@ Partial Public Module ModMain
             Sub()
                 Dim UpdateWhenClosed As Boolean = False
                 Dim ClipText As String = ""
-                Dim WatchText As String = ""
                 Dim Choice As Integer = 0
                 Do Until LauncherEnded
-                    WatchText = GetClipboard()
                     ClipText = WaitForClip()
                     If ClipText = CStr(UpdateInt1) Then
                         Choice = 1
