@@ -177,9 +177,9 @@ Public Module ModUpdate
                 End Try
             Next
             '删除新版本中已被移除的文件
-            For Each FileMoved As String In RNotFound
-                FileMoved = FileMoved.Replace("/", "\")
-                If IO.File.Exists(Path & FileMoved) Then IO.File.Delete(Path & FileMoved)
+            For Each FileRemoved As String In RNotFound
+                FileRemoved = FileRemoved.Replace("/", "\")
+                If IO.File.Exists(Path & FileRemoved) Then IO.File.Delete(Path & FileRemoved)
             Next
 
             If NeedRestart Then
