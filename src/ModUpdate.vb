@@ -243,7 +243,7 @@ Public Module ModUpdate
     Public Function GetUpdateLog(ByVal OldVer As Integer) As String
         Dim Index As Integer = 0
         Dim Help As Integer = 0
-        Dim Something As New ArrayList
+        Dim NewFeatures As New ArrayList
         Dim Optimize As Integer = 0
         Dim Bug As Integer = 0
         For i As Integer = OldVer To VersionCode
@@ -251,7 +251,7 @@ Public Module ModUpdate
                 Case 4
                     Index += 1
                     Help += 0
-                    Something.Add("允许客户端在后台自动更新")
+                    NewFeatures.Add("允许客户端在后台自动更新")
                     Optimize += 0
                     Bug += 1
 
@@ -270,14 +270,14 @@ Public Module ModUpdate
                 Case 7
                     Index += 0
                     Help += 1
-                    Something.Add("自动更新前，在右下角弹出通知")
-                    Something.Add("更新后进行提示，并弹出更新日志")
+                    NewFeatures.Add("自动更新前，在右下角弹出通知")
+                    NewFeatures.Add("更新后进行提示，并弹出更新日志")
                     Optimize += 1
                     Bug += 2
                 Case 8
                     Index += 2
                     Help += 0
-                    Something.Add("首次启动客户端时，弹出欢迎对话框")
+                    NewFeatures.Add("首次启动客户端时，弹出欢迎对话框")
                     Optimize += 2
                     Bug += 6
                 Case 9
@@ -285,9 +285,9 @@ Public Module ModUpdate
             End Select
         Next
         Dim Text As New System.Text.StringBuilder()
-        For Each ties In Something
+        For Each Feature In NewFeatures
             Text.Append($"- ")
-            Text.Append(ties)
+            Text.Append(Feature)
             Text.Append(vbCrLf)
         Next
         Text.Append(vbCrLf)
